@@ -10,7 +10,7 @@ set -euo pipefail
 top=$(cd "$(dirname "$0")/.." && pwd)
 run=${WMS_RUN:-$top/run}
 port=${WMS_TDS_PORT:-1433}
-mkdir -p "$run/temp" "$run/data" "$run/mail"
+mkdir -p "$run/temp" "$run/data" "$run/mail/new" "$run/mail/cur" "$run/mail/tmp"
 
 pg_ctlcluster 15 main status >/dev/null 2>&1 || pg_ctlcluster 15 main start
 as_postgres() { su postgres -c "psql -v ON_ERROR_STOP=1 -qtAX $*"; }
@@ -18,7 +18,7 @@ as_postgres() { su postgres -c "psql -v ON_ERROR_STOP=1 -qtAX $*"; }
   as_postgres "-c \"CREATE ROLE wms LOGIN PASSWORD 'wms'\""
 [ "$(as_postgres "-c \"SELECT 1 FROM pg_database WHERE datname = 'wms'\"")" = 1 ] ||
   as_postgres "-c \"CREATE DATABASE wms OWNER wms\""
-PGPASSWORD=wms psql -v ON_ERROR_STOP=1 -q -h 127.0.0.1 -U wms -d wms -f "$top/stubs/wms.sql"
+PGPASSWORD=wms PGOPTIONS=--client-min-messages=warning psql -v ON_ERROR_STOP=1 -q -h 127.0.0.1 -U wms -d wms -f "$top/stubs/wms.sql"
 
 # Starts a program in the background unless the one started before is still running.
 start() {
