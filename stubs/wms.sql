@@ -37,11 +37,10 @@ LANGUAGE sql AS $$ SELECT c.cfg_value FROM system_config c WHERE c.cfg_code = ge
 CREATE OR REPLACE FUNCTION email_schedule_due_get() RETURNS TABLE (client text, email_code text)
 LANGUAGE sql AS $$ SELECT s.client, s.email_code FROM email_schedule s WHERE s.next_due <= now() ORDER BY s.next_due $$;
 
--- Moves the schedule's next due time on by its own interval, past now.
+-- Moves the schedule's next due time on by its own interval.
 CREATE OR REPLACE FUNCTION email_schedule_next_due_update(client text, email_code text, maker text) RETURNS void
 LANGUAGE sql AS $$
-    UPDATE email_schedule s SET next_due = s.next_due + s.due_interval * (floor(extract(epoch FROM now() - s.next_due) / extract(epoch FROM s.due_interval)) + 1),
-        maker = email_schedule_next_due_update.maker
+    UPDATE email_schedule s SET next_due = s.next_due + s.due_interval, maker = email_schedule_next_due_update.maker
     WHERE s.client = email_schedule_next_due_update.client AND s.email_code = email_schedule_next_due_update.email_code $$;
 
 CREATE OR REPLACE FUNCTION get_report_procedure(type text, ref_code text) RETURNS TABLE (ref_name text)
