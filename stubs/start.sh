@@ -4,11 +4,11 @@
 # - stubs/TdsServer, the SQL Server stand-in, on 127.0.0.1:$WMS_TDS_PORT
 # - the aiosmtpd mail sink on 127.0.0.1:2525 (EMAIL_SMTP_PORT in wms.sql), mails in run/mail/new
 # - the registry values the service reads, under MONO_REGISTRY_PATH=run/registry
-# Everything it writes lies under run/ (WMS_RUN): the temp folder of the trace log, the Data
+# Everything it writes lies under run/: the temp folder of the trace log, the Data
 # folder with its EXPORT, the mails and the stand-ins' logs.
 set -euo pipefail
 top=$(cd "$(dirname "$0")/.." && pwd)
-run=${WMS_RUN:-$top/run}
+run=$top/run
 port=${WMS_TDS_PORT:-1433}
 mkdir -p "$run/temp" "$run/data" "$run/mail/new" "$run/mail/cur" "$run/mail/tmp"
 
@@ -43,8 +43,7 @@ key() {
   mkdir -p "$dir"; shift
   echo "<values>$*</values>" >"$dir/values.xml"
 }
-app=${WMS_KEY:-WMS}
-key 'SYSTEM\CurrentControlSet\Services\AEServerNET' "$(value Description "$app")"
-key "SOFTWARE\\CysaZo Solutions\\$app\\Network Connection" \
+key 'SYSTEM\CurrentControlSet\Services\AEServerNET' "$(value Description WMS)"
+key 'SOFTWARE\CysaZo Solutions\WMS\Network Connection' \
   "$(value 'Application Database' wms)$(value 'Database UID' wms)$(value Server "127.0.0.1,$port")"
-key "SOFTWARE\\CysaZo Solutions\\$app\\Application Paths" "$(value Data "$run/data")"
+key 'SOFTWARE\CysaZo Solutions\WMS\Application Paths' "$(value Data "$run/data")"

@@ -13,7 +13,7 @@ Public Class ServiceRun
     Implements IDisposable
 
     Private Shared ReadOnly Top As String = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "..", "..", "..", ".."))
-    Private Shared ReadOnly MailFolder As String = Path.Combine(If(Environment.GetEnvironmentVariable("WMS_RUN"), Path.Combine(Top, "run")), "mail", "new")
+    Private Shared ReadOnly MailFolder As String = Path.Combine(Top, "run", "mail", "new")
     Private Const ConnectionString As String = "Host=127.0.0.1;Username=wms;Password=wms;Database=wms"
 
     Public ReadOnly Folder As String = Directory.CreateTempSubdirectory("aeservernet").FullName
@@ -108,7 +108,7 @@ Public Class ServiceRun
     End Function
 
     Public Function Mails() As String()
-        Return Directory.GetFiles(MailFolder).OrderBy(Function(f) File.GetLastWriteTimeUtc(f)).Select(Function(f) File.ReadAllText(f)).ToArray()
+        Return Directory.GetFiles(MailFolder).Select(Function(f) File.ReadAllText(f)).ToArray()
     End Function
 
     ''' <summary>
