@@ -182,10 +182,10 @@ Public Class AEServerNET
                 Debug_Trace("XXX FAILS - No SMTP Server defined. Service Stop immediately")
                 Exit Sub
             Else
-                ' The first cycle runs synchronously here, so OnStart returns only after
-                ' ScheduleEmail, EmailJob and UploadMsg have each run once. The timer is first
-                ' enabled at the end of that cycle.
-                Timer1_Elapsed_1(Nothing, Nothing)
+                ' The first cycle runs at once on a pool thread, so OnStart returns without
+                ' waiting for ScheduleEmail, EmailJob and UploadMsg. The timer is first enabled at
+                ' the end of that cycle.
+                ThreadPool.QueueUserWorkItem(Sub(state) Timer1_Elapsed_1(Nothing, Nothing))
             End If
 
         Catch ex As Exception
@@ -249,15 +249,20 @@ Public Class AEServerNET
         Timer1.Enabled = False
 
         ' Every job is preceded by a connection test that waits until the database answers. The
-        ' jobs run in this order: ScheduleEmail, EmailJob, UploadMsg.
-        Debug_Trace("400 Timer1 routine starts.  Testing database connection ...") : TestDatabaseConnection() : Debug_Trace("410 Database connected successfully.")
-        Debug_Trace("700 ScheduleEmail start.") : ScheduleEmail() : Debug_Trace("799 ScheduleEmail success.")
+        ' jobs run in this order: ScheduleEmail, EmailJob, UploadMsg. A job that throws ends the
+        ' cycle, and the timer is still switched back on below.
+        Try
+            Debug_Trace("400 Timer1 routine starts.  Testing database connection ...") : TestDatabaseConnection() : Debug_Trace("410 Database connected successfully.")
+            Debug_Trace("700 ScheduleEmail start.") : ScheduleEmail() : Debug_Trace("799 ScheduleEmail success.")
 
-        Debug_Trace("400 Testing database connection ...") : TestDatabaseConnection() : Debug_Trace("410 Database connected successfully.")
-        Debug_Trace("600 EmailJob start.") : EmailJob() : Debug_Trace("699 EmailJob success.")
+            Debug_Trace("400 Testing database connection ...") : TestDatabaseConnection() : Debug_Trace("410 Database connected successfully.")
+            Debug_Trace("600 EmailJob start.") : EmailJob() : Debug_Trace("699 EmailJob success.")
 
-        Debug_Trace("400 Testing database connection ...") : TestDatabaseConnection() : Debug_Trace("410 Database connected successfully.")
-        Debug_Trace("500 UploadMsg start.") : UploadMsg() : Debug_Trace("599 UploadMsg success.")
+            Debug_Trace("400 Testing database connection ...") : TestDatabaseConnection() : Debug_Trace("410 Database connected successfully.")
+            Debug_Trace("500 UploadMsg start.") : UploadMsg() : Debug_Trace("599 UploadMsg success.")
+        Catch ex As Exception
+            Debug_Trace("XXX EXCEPTION occurs in Timer1 sub routine :" & ex.Message)
+        End Try
 
         Debug_Trace("800 Existing Timer1 sub routine")
         Timer1.Enabled = True
@@ -287,6 +292,7 @@ Public Class AEServerNET
             Debug_Trace("XXX EXCEPTION occurs in UploadMsg sub routine :" & ex.Message)
         Finally
             If Not (clientReader Is Nothing) Then clientReader.Close()
+            connection.Close()
         End Try
 
         If ClientArray.Count = 0 Then
@@ -352,6 +358,7 @@ Public Class AEServerNET
             Exit Sub
         Finally
             If Not (reader Is Nothing) Then reader.Close()
+            connection.Close()
         End Try
 
         FromName = GetWMSUserName(sUserID)
@@ -538,6 +545,7 @@ SKIP:
                 Dim cmd10 As SqlCommand = New SqlCommand(SQLstatement, connection10)
                 cmd10.CommandType = CommandType.Text
                 cmd10.ExecuteNonQuery()
+                connection10.Close()
                 GoTo SKIP
 
             Else
@@ -650,6 +658,9 @@ SKIP:
                 Next
             End If
 
+        Finally
+            ' Also runs on each GoTo SKIP, so every pass closes its own connection.
+            If Not (connection Is Nothing) Then connection.Close()
         End Try
 
     End Sub
@@ -790,6 +801,7 @@ SKIP:
             Debug_Trace("XXX EXCEPTION occurs in ScheduleEmail :" & ex.Message)
         Finally
             If Not (reader Is Nothing) Then reader.Close()
+            connection.Close()
 
         End Try
 
@@ -822,6 +834,7 @@ SKIP:
             Debug_Trace("XXX EXCEPTION occurs reading GetWMSUserEmail :" & ex.Message)
         Finally
             If Not (reader Is Nothing) Then reader.Close()
+            connection.Close()
         End Try
 
         Return result
@@ -854,6 +867,7 @@ SKIP:
             Debug_Trace("XXX EXCEPTION occurs reading GetWMSUserName :" & ex.Message)
         Finally
             If Not (reader Is Nothing) Then reader.Close()
+            connection.Close()
         End Try
 
         Return result
@@ -888,6 +902,7 @@ SKIP:
             Debug_Trace("XXX EXCEPTION occurs reading EmailAddress :" & ex.Message)
         Finally
             If Not (reader Is Nothing) Then reader.Close()
+            connection.Close()
         End Try
 
         Return result
@@ -922,6 +937,7 @@ SKIP:
             Debug_Trace("XXX EXCEPTION occurs reading GetWarehouseName :" & ex.Message)
         Finally
             If Not (reader Is Nothing) Then reader.Close()
+            connection.Close()
         End Try
 
         Return result
@@ -950,6 +966,7 @@ SKIP:
             Debug_Trace("XXX EXCEPTION occurs reading GetClientWhse :" & ex.Message)
         Finally
             If Not (reader Is Nothing) Then reader.Close()
+            connection.Close()
         End Try
 
         Return result
@@ -982,17 +999,19 @@ SKIP:
             Debug_Trace("XXX EXCEPTION occurs in AppLogUpdate :" & ex.Message)
 
         End Try
+        connection.Close()
 
 
     End Sub
 
     ''' <summary>
-    ''' Every failure is logged and swallowed, so the caller cannot tell whether the mail went out.
+    ''' Every failure is logged and swallowed; the result is True only once the server took the mail.
     ''' Where_at records the last stage reached, and the outer log line shows it.
     ''' </summary>
-    Public Sub SendEmailSMTP(ByVal MailServerName As String, ByVal FromName As String, ByVal FromEmailAddress As String, ByVal ToName As String, ByVal ToEmailAddress As String, ByVal EmailSubject As String, ByVal EmailBodyOfMessage As String, Optional ByVal EmailAttach As String = "")
+    Public Function SendEmailSMTP(ByVal MailServerName As String, ByVal FromName As String, ByVal FromEmailAddress As String, ByVal ToName As String, ByVal ToEmailAddress As String, ByVal EmailSubject As String, ByVal EmailBodyOfMessage As String, Optional ByVal EmailAttach As String = "") As Boolean
 
         Dim Where_at As String = ""
+        Dim message As MailMessage = Nothing
 
         Try
             Dim Port As String
@@ -1024,7 +1043,7 @@ SKIP:
             Debug_Trace("SendEmailSMTP : 4")
             Where_at = "41"
 
-            Dim message As New MailMessage
+            message = New MailMessage
             Where_at = "42"
             With message
                 .Body = EmailBodyOfMessage
@@ -1097,6 +1116,7 @@ SKIP:
                     ' caller by that much per message.
                     System.Threading.Thread.Sleep(5000)
                     Debug_Trace("***** Send success! *****")
+                    SendEmailSMTP = True
                 Catch ex As Exception
                     Debug_Trace("XXX EXCEPTION occurs in MailServerName :" & ex.Message)
                 Finally
@@ -1108,9 +1128,11 @@ SKIP:
             End With
         Catch ex As Exception
             Debug_Trace("XXX EXCEPTION occurs in SendEmailSMTP :" & Where_at & " > " & ex.Message)
+            ' A failure before the send still releases the attachment files.
+            If Not (message Is Nothing) Then message.Dispose()
         End Try
 
-    End Sub
+    End Function
 
     ''' <summary>
     ''' Copies a file into a SEND subfolder beside it. CopyFile does not overwrite, so when the name
@@ -1199,6 +1221,7 @@ SKIP:
             Debug_Trace("XXX EXCEPTION occurs reading Read_Configuration :" & ex.Message)
         Finally
             If Not (reader Is Nothing) Then reader.Close()
+            connection.Close()
 
         End Try
 
@@ -1253,6 +1276,7 @@ SKIP:
             Debug_Trace("XXX EXCEPTION occurs in SQLParamCheck :" & ex.Message)
         Finally
             If Not (reader Is Nothing) Then reader.Close()
+            connection.Close()
         End Try
 
         If sql_valid = False Then
@@ -1350,6 +1374,7 @@ SKIP:
 
         Finally
             If Not (reader Is Nothing) Then reader.Close()
+            connection.Close()
         End Try
 
     End Function
@@ -1382,6 +1407,7 @@ SKIP:
             Debug_Trace("XXX EXCEPTION occurs in get_report_procedure :" & ex.Message)
         Finally
             If Not (reader Is Nothing) Then reader.Close()
+            connection.Close()
         End Try
 
         If Trim(Get_Report_Procedure) = "" Then
@@ -1479,6 +1505,7 @@ SKIP:
         Finally
 
             If Not (reader Is Nothing) Then reader.Close()
+            Connection.Close()
         End Try
 
         ' Export_Common returns the row count, or -Err.Number when the file cannot be opened.
@@ -1739,14 +1766,15 @@ SKIP:
 
         Finally
             If Not (reader Is Nothing) Then reader.Close()
+            connection.Close()
         End Try
 
     End Function
 
     ''' <summary>
     ''' The sender is always the configured one. Returns False when the server, the configured
-    ''' sender address or the recipient is blank. Otherwise it returns True once SendEmailSMTP
-    ''' returns, whether or not the mail went out, because SendEmailSMTP logs its own failures.
+    ''' sender address or the recipient is blank, or when SendEmailSMTP reports that the mail did not
+    ''' go out.
     ''' </summary>
     Public Function SMTPEmailSend(ByVal ToEmailAddress As String, ByVal EmailSubject As String, ByVal EmailBodyOfMessage As String, Optional ByVal EmailAttachment As String = "") As Boolean
         Try
@@ -1760,7 +1788,7 @@ SKIP:
             If Trim(FromEmailAddress) = "" Then Exit Function
             If Trim(sSendTo) = "" Then Exit Function
 
-            Call SendEmailSMTP(gSMTPserver, FromName, FromEmailAddress, sSendTo, ToEmailAddress, EmailSubject, EmailBodyOfMessage, EmailAttachment)
+            If Not SendEmailSMTP(gSMTPserver, FromName, FromEmailAddress, sSendTo, ToEmailAddress, EmailSubject, EmailBodyOfMessage, EmailAttachment) Then Exit Function
             SMTPEmailSend = True
 
         Catch ex As Exception
@@ -1790,6 +1818,7 @@ SKIP:
             Debug_Trace("XXX EXCEPTION occurs in email_schedule_next_due_update :" & ex.Message)
 
         End Try
+        connection.Close()
 
     End Sub
 

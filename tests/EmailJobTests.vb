@@ -30,6 +30,8 @@ Public Class EmailJobTests
             Assert.True(File.Exists(Path.Combine(Run.Folder, "SEND", "packing_list.txt")))
             Assert.Equal("INVALID", ServiceRun.Scalar("SELECT status FROM email_queue WHERE row_id = 2"))
             Assert.Equal(4, Regex.Matches(Trace, "610 EmailJob Client").Count)
+            ' The pass's connection and the one a check or lookup opens inside it, both pooled.
+            Assert.Equal(2, ServiceRun.DatabaseConnections())
         End Using
     End Sub
 

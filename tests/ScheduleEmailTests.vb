@@ -36,6 +36,25 @@ Public Class ScheduleEmailTests
             Assert.Contains("XXX EXCEPTION occurs in ExportGeneric", Trace)
             Assert.Equal("2", ServiceRun.Scalar("SELECT count(*) FROM email_schedule WHERE client IN ('B', 'C') AND next_due < now()"))
             Assert.Equal("1", ServiceRun.Scalar("SELECT count(*) FROM application_log"))
+            ' The job's connection and the one its export or lookup opens inside it, both pooled.
+            Assert.Equal(2, ServiceRun.DatabaseConnections())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AScheduleWhoseMailIsRefusedStaysDue()
+        Using Run As New ServiceRun()
+            ServiceRun.Db("UPDATE system_config SET cfg_value = '1' WHERE cfg_code = 'EMAIL_SMTP_PORT'")
+            ServiceRun.Db("INSERT INTO client_master VALUES ('A', 'Alpha', 'alpha@example.com')")
+            ServiceRun.Db("INSERT INTO report_procedure VALUES ('PROCEDURE', 'Stock Report', 'rpt_stock_balance')")
+            ServiceRun.Db("INSERT INTO email_schedule VALUES ('A', 'Stock Report', now() - interval '1 hour', interval '1 day', '')")
+            ServiceRun.Db("INSERT INTO stock_balance VALUES ('A', 'SKU1', 'Red box', 5)")
+            Run.Start()
+            Assert.Contains("XXX EXCEPTION occurs in MailServerName", Run.WaitFor("800 Existing Timer1 sub routine"))
+
+            Assert.Empty(Run.Mails())
+            Assert.Equal("1", ServiceRun.Scalar("SELECT count(*) FROM email_schedule WHERE next_due < now()"))
+            Assert.Equal("0", ServiceRun.Scalar("SELECT count(*) FROM application_log"))
         End Using
     End Sub
 

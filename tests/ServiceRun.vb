@@ -15,6 +15,7 @@ Public Class ServiceRun
     Private Shared ReadOnly Top As String = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "..", "..", "..", ".."))
     Private Shared ReadOnly MailFolder As String = Path.Combine(Top, "run", "mail", "new")
     Private Const ConnectionString As String = "Host=127.0.0.1;Username=wms;Password=wms;Database=wms"
+    Private Shared ReadOnly TdsPort As String = If(Environment.GetEnvironmentVariable("WMS_TDS_PORT"), "1433")
 
     Public ReadOnly Folder As String = Directory.CreateTempSubdirectory("aeservernet").FullName
     Public ReadOnly DataFolder As String = Path.Combine(Folder, "data")
@@ -41,9 +42,8 @@ Public Class ServiceRun
             File.Delete(Mail)
         Next
 
-        Dim Port As String = If(Environment.GetEnvironmentVariable("WMS_TDS_PORT"), "1433")
         If WithDescription Then RegistryKey("SYSTEM\CurrentControlSet\Services\AEServerNET", "Description", "WMS")
-        RegistryKey("SOFTWARE\CysaZo Solutions\WMS\Network Connection", "Application Database", "wms", "Database UID", "wms", "Server", "127.0.0.1," & Port)
+        RegistryKey("SOFTWARE\CysaZo Solutions\WMS\Network Connection", "Application Database", "wms", "Database UID", "wms", "Server", "127.0.0.1," & TdsPort)
         RegistryKey("SOFTWARE\CysaZo Solutions\WMS\Application Paths", "Data", DataFolder)
     End Sub
 
@@ -105,6 +105,16 @@ Public Class ServiceRun
             If DateTime.Now > Deadline Then Assert.Fail("Trace never showed " & Text & " " & Count & " time(s):" & vbLf & Log)
             Thread.Sleep(200)
         Loop
+    End Function
+
+    ''' <summary>
+    ''' The established connections to the SQL Server stand-in's port, from /proc/net/tcp: those the
+    ''' service holds, open or idle in its pool.
+    ''' </summary>
+    Public Shared Function DatabaseConnections() As Integer
+        Dim Remote As String = ":" & Integer.Parse(TdsPort).ToString("X4")
+        Return File.ReadLines("/proc/net/tcp").Select(Function(Line) Line.Split(" "c, StringSplitOptions.RemoveEmptyEntries)).
+            Count(Function(Fields) Fields(2).EndsWith(Remote) AndAlso Fields(3) = "01")
     End Function
 
     Public Function Mails() As String()

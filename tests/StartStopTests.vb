@@ -21,6 +21,8 @@ Public Class StartStopTests
                 Assert.True(Position >= 0, "Out of order or missing: " & Line)
             Next
             Assert.DoesNotContain("XXX", Trace)
+            ' Each connection goes back to the pool, so two cycles hold one.
+            Assert.Equal(1, ServiceRun.DatabaseConnections())
         End Using
     End Sub
 
@@ -32,6 +34,20 @@ Public Class StartStopTests
             Run.Stop()
             Assert.True(Run.Exited)
             Assert.Contains("---------------- SERVER STOPPED. ------------", Run.Trace())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StopDuringTheFirstCycleTracesServerStopped()
+        Using Run As New ServiceRun()
+            ' A due schedule keeps the first cycle in ScheduleEmail's 3-second pause.
+            ServiceRun.Db("INSERT INTO email_schedule VALUES ('A', 'Stock Report', now() - interval '1 hour', interval '1 day', '')")
+            Run.Start()
+            Run.WaitFor("712 - ScheduleEmail Get_Report_Procedure")
+            Run.Stop()
+            Dim Trace As String = Run.Trace()
+            Assert.Contains("---------------- SERVER STOPPED. ------------", Trace)
+            Assert.DoesNotContain("800 Existing", Trace)
         End Using
     End Sub
 

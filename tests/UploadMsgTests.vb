@@ -22,6 +22,8 @@ Public Class UploadMsgTests
             Assert.Matches("Interface upload messages for client A:\s+Msg Code \| File \| Message\s+1 \| /in/a1.csv \| Loaded\s+-5 \| /in/a2.csv \| Unknown SKU\s", Mail)
             Assert.Matches("negative Msg Code\.\s+Auto Upload\s+Main Warehouse\s", Mail)
             Assert.Equal("it@alpha.example.com", ServiceRun.Scalar("SELECT string_agg(msg2, ',') FROM application_log WHERE activity = 'AUTOEMAIL'"))
+            ' Each lookup closes its connection before the next opens, so one pooled connection serves.
+            Assert.Equal(1, ServiceRun.DatabaseConnections())
         End Using
     End Sub
 
