@@ -167,7 +167,7 @@ Public Class AEServerNET
             da.Dispose()
 
             ' The Interval is set before the first cycle. InitializeComponent never enables
-            ' Timer1; that first happens at the end of Timer1_Elapsed_1.
+            ' Timer1; that first happens at the end of Timer1_Elapsed.
             Timer1.Interval = AEinterval
             Debug_Trace("300 Start Timer1 routine")
 
@@ -185,7 +185,7 @@ Public Class AEServerNET
                 ' The first cycle runs at once on a pool thread, so OnStart returns without
                 ' waiting for ScheduleEmail, EmailJob and UploadMsg. The timer is first enabled at
                 ' the end of that cycle.
-                ThreadPool.QueueUserWorkItem(Sub(state) Timer1_Elapsed_1(Nothing, Nothing))
+                ThreadPool.QueueUserWorkItem(Sub(state) Timer1_Elapsed(Nothing, Nothing))
             End If
 
         Catch ex As Exception
@@ -244,7 +244,7 @@ Public Class AEServerNET
     ''' back on at the end means the next cycle starts one Interval after this one finishes, not
     ''' after it started.
     ''' </summary>
-    Private Sub Timer1_Elapsed_1(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs) Handles Timer1.Elapsed
+    Private Sub Timer1_Elapsed(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs) Handles Timer1.Elapsed
 
         Timer1.Enabled = False
 
@@ -698,12 +698,12 @@ SKIP:
         Dim FileExists As Boolean
         If My.Computer.FileSystem.FileExists(DestFile) Then
             ' Create a new filename:
-            Dim success As Long = 1
+            Dim BackupNumber As Long = 1
             Do
-                tmpDestfile = DestFile & "_backup" & Format(success)
+                tmpDestfile = DestFile & "_backup" & Format(BackupNumber)
                 FileExists = My.Computer.FileSystem.FileExists(tmpDestfile)
                 If FileExists Then
-                    success += 1
+                    BackupNumber += 1
                 End If
             Loop While FileExists = True
             My.Computer.FileSystem.MoveFile(DestFile, tmpDestfile)
@@ -725,7 +725,7 @@ SKIP:
         Dim ToEmailAddress As String
         Dim EmailSubject As String
         Dim EmailBodyOfMessage As String
-        Dim sQuery As String = ""
+        Dim sEmailCode As String = ""
         Dim sClient As String = ""
         Dim sExportFolder As String
         Dim sFile As String
@@ -747,8 +747,8 @@ SKIP:
                     sClient = reader("Client").ToString()
                     Debug_Trace("709 - ScheduleEmail sClient : " & sClient)
 
-                    sQuery = reader("email_code").ToString()
-                    Debug_Trace("710 - ScheduleEmail sProcedure : " & sQuery)
+                    sEmailCode = reader("email_code").ToString()
+                    Debug_Trace("710 - ScheduleEmail sProcedure : " & sEmailCode)
 
                     ' A blank FTP_EXPORT value makes ExportGeneric use the registry Data path plus
                     ' \EXPORT instead.
@@ -757,7 +757,7 @@ SKIP:
 
                     ' The procedure name from get_report_procedure plus the client as an N''
                     ' literal gives a text command such as rpt_stock N'ABC'.
-                    Dim sProcedure As String = Get_Report_Procedure("PROCEDURE", sQuery) & FormatField(sClient, "C")
+                    Dim sProcedure As String = Get_Report_Procedure("PROCEDURE", sEmailCode) & FormatField(sClient, "C")
                     Debug_Trace("712 - ScheduleEmail Get_Report_Procedure : " & sProcedure)
 
                     ' File names have one-second resolution. The 3-second pause gives every export
@@ -766,7 +766,7 @@ SKIP:
                     System.Threading.Thread.Sleep(3000)
                     ' Spaces become underscores, so email_code "Stock Report" gives Stock_Report_
                     ' followed by the 14-digit timestamp. ExportGeneric then adds .CSV.
-                    sFile = Replace(sQuery & "_" & Format(Now, "yyyyMMddHHmmss"), " ", "_")
+                    sFile = Replace(sEmailCode & "_" & Format(Now, "yyyyMMddHHmmss"), " ", "_")
 
                     Debug_Trace("713 - ScheduleEmail sFile : " & sFile)
 
@@ -774,8 +774,8 @@ SKIP:
 
                     If bResult = True Then
                         ToEmailAddress = GetClient_Data(sClient, "email")
-                        EmailSubject = sQuery
-                        EmailBodyOfMessage = sQuery & " as at " & Now() & vbCrLf & vbCrLf
+                        EmailSubject = sEmailCode
+                        EmailBodyOfMessage = sEmailCode & " as at " & Now() & vbCrLf & vbCrLf
                         EmailBodyOfMessage = EmailBodyOfMessage & "Send From : " & Read_Configuration("COMPANY")
 
                         ' Only an address containing "@" is mailed. Without one the schedule is
@@ -787,7 +787,7 @@ SKIP:
                             ' file just written.
                             If SMTPEmailSend(ToEmailAddress, EmailSubject, EmailBodyOfMessage, FullPathofAttachmentFile) Then
                                 Debug_Trace("715 - ScheduleEmail SMTPEmailSend - AFTER")
-                                EmailScheduleNextDue(sClient, sQuery)
+                                EmailScheduleNextDue(sClient, sEmailCode)
                                 Debug_Trace("716 - ScheduleEmail EmailScheduleNextDue - AFTER")
                                 AppLogUpdate(Err.Number, "AUTOEMAIL", sFile, Left(ToEmailAddress, 128))
                             End If
@@ -1170,13 +1170,13 @@ SKIP:
                 Dim FileExists As Boolean
                 If My.Computer.FileSystem.FileExists(tmpDestfile) Then
                     ' Create a new filename:
-                    Dim success As Integer = 1
+                    Dim BackupNumber As Integer = 1
                     Dim NewFile As String
                     Do
-                        NewFile = tmpDestfile & "_backup" & Format(success)
+                        NewFile = tmpDestfile & "_backup" & Format(BackupNumber)
                         FileExists = My.Computer.FileSystem.FileExists(NewFile)
                         If FileExists Then
-                            success += 1
+                            BackupNumber += 1
                         End If
                     Loop While FileExists = True
                     My.Computer.FileSystem.CopyFile(sFile, NewFile)
@@ -1434,7 +1434,7 @@ SKIP:
         Dim Command As SqlCommand
         Dim reader As SqlDataReader
 
-        Dim vntRegions As String
+        Dim DataPath As String
         Dim RegistryKey As String
 
 
@@ -1454,9 +1454,9 @@ SKIP:
 
         If Trim(sDataDirExport) = "" Then
             RegistryKey = "HKEY_LOCAL_MACHINE\SOFTWARE\CysaZo Solutions" & "\" & WMSRegistryKey & "\" & "Application Paths"
-            vntRegions = My.Computer.Registry.GetValue(RegistryKey, "Data", Nothing)
+            DataPath = My.Computer.Registry.GetValue(RegistryKey, "Data", Nothing)
 
-            sDataDirExport = vntRegions & "\EXPORT"
+            sDataDirExport = DataPath & "\EXPORT"
 
         End If
         Debug_Trace("890 sDataDirExport :" & sDataDirExport)
