@@ -1427,7 +1427,6 @@ SKIP:
 
         Dim result As Long
 
-        Dim Success As Boolean = False
         Dim Ext As String
         Dim File As String
         Dim Connection As SqlConnection
@@ -1511,9 +1510,7 @@ SKIP:
         ' Export_Common returns the row count, or -Err.Number when the file cannot be opened.
         ' Export_EXCEL returns -1 when Excel cannot be started. Only a positive count counts as
         ' success.
-        Success = (result > 0)
-
-        Return Success
+        Return result > 0
 
     End Function
 
@@ -1655,13 +1652,13 @@ SKIP:
                     Dim sField As String = RS.GetName(iFieldCount)
                     Select Case sExt
                         Case "TXT"
-                            s = s & sField.ToString()
+                            s = s & sField
 
                         Case "TAB"
-                            s = s & sField.ToString() & vbTab
+                            s = s & sField & vbTab
 
                         Case Else
-                            s = s & Adjust_Double_Quote(sField.ToString() & "")
+                            s = s & Adjust_Double_Quote(sField)
                             If iFieldCount < ilast Then s = s & ","
 
                     End Select
@@ -1782,13 +1779,12 @@ SKIP:
 
             Dim FromName As String = Read_Configuration("EMAIL_SENDER_NAME")
             Dim FromEmailAddress As String = Read_Configuration("EMAIL_SENDER_EMAILADDRESS")
-            Dim sSendTo As String = ToEmailAddress
 
             If Trim(gSMTPserver) = "" Then Exit Function
             If Trim(FromEmailAddress) = "" Then Exit Function
-            If Trim(sSendTo) = "" Then Exit Function
+            If Trim(ToEmailAddress) = "" Then Exit Function
 
-            If Not SendEmailSMTP(gSMTPserver, FromName, FromEmailAddress, sSendTo, ToEmailAddress, EmailSubject, EmailBodyOfMessage, EmailAttachment) Then Exit Function
+            If Not SendEmailSMTP(gSMTPserver, FromName, FromEmailAddress, ToEmailAddress, ToEmailAddress, EmailSubject, EmailBodyOfMessage, EmailAttachment) Then Exit Function
             SMTPEmailSend = True
 
         Catch ex As Exception
